@@ -1,0 +1,1 @@
+<%@ WebService Language="vb" CodeBehind="CSSWebEcom.asmx.vb" Class="CSSWebService1.CSSWebEcom" %>
