@@ -155,12 +155,8 @@ Module SqlServerStandIn
                         If rows.Count = 0 Then declared = Enumerable.Range(0, row.Length).Select(Function(i) reader.GetDataTypeName(i)).ToArray()
                         rows.Add(row)
                     End While
-                    If reader.FieldCount = 0 Then
-                        WriteDone(w, doneToken, &H10, reader.RecordsAffected)
-                    Else
-                        WriteRows(w, reader, declared, rows)
-                        WriteDone(w, doneToken, &H10, rows.Count)
-                    End If
+                    If reader.FieldCount > 0 Then WriteRows(w, reader, declared, rows)
+                    WriteDone(w, doneToken, &H10, If(reader.FieldCount = 0, reader.RecordsAffected, rows.Count))
                 End Using
             End Using
         Catch ex As Exception
