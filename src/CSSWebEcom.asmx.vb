@@ -90,6 +90,7 @@ Public Class CSSWebEcom
             drDatarow.Item("errormessage") = "Encryption error : " + strRequestKey
             dtDatatable.Rows.Add(drDatarow)
 
+            cnConnection1.Close()
             Return dtDatatable
         End Try
 
@@ -97,6 +98,7 @@ Public Class CSSWebEcom
             drDatarow.Item("errormessage") = "No Empire"
             dtDatatable.Rows.Add(drDatarow)
 
+            cnConnection1.Close()
             Return dtDatatable
         End If
 
@@ -109,6 +111,7 @@ Public Class CSSWebEcom
             drDatarow.Item("errormessage") = "Request number exist"
             dtDatatable.Rows.Add(drDatarow)
 
+            cnConnection1.Close()
             Return dtDatatable
         Else
 
@@ -298,6 +301,7 @@ Public Class CSSWebEcom
             Next
         End If
 
+        cnConnection1.Close()
         Return dtTable1
 
     End Function
@@ -359,6 +363,7 @@ Public Class CSSWebEcom
             drDatarow.Item("errormessage") = "Encryption error : " + strRequestKey
             dtDatatable.Rows.Add(drDatarow)
 
+            cnConnection1.Close()
             Return dtDatatable
         End Try
 
@@ -366,6 +371,7 @@ Public Class CSSWebEcom
             drDatarow.Item("errormessage") = "No Empire"
             dtDatatable.Rows.Add(drDatarow)
 
+            cnConnection1.Close()
             Return dtDatatable
         End If
 
@@ -378,6 +384,7 @@ Public Class CSSWebEcom
             drDatarow.Item("errormessage") = "Request number exist"
             dtDatatable.Rows.Add(drDatarow)
 
+            cnConnection1.Close()
             Return dtDatatable
         Else
 
@@ -461,6 +468,7 @@ Public Class CSSWebEcom
             dtTable1.Rows.Add("subCalendar", Convert.ToString(dtDatatable.Rows(0).Item("calendar")), 0)
         End If
 
+        cnConnection1.Close()
         Return dtTable1
 
     End Function
@@ -522,6 +530,7 @@ Public Class CSSWebEcom
             drDatarow.Item("errormessage") = "Encryption error : " + strRequestKey
             dtDatatable.Rows.Add(drDatarow)
 
+            cnConnection1.Close()
             Return dtDatatable
         End Try
 
@@ -530,6 +539,7 @@ Public Class CSSWebEcom
             drDatarow.Item("errormessage") = "No Empire"
             dtDatatable.Rows.Add(drDatarow)
 
+            cnConnection1.Close()
             Return dtDatatable
         End If
 
@@ -542,6 +552,7 @@ Public Class CSSWebEcom
             drDatarow.Item("errormessage") = "Request number exist"
             dtDatatable.Rows.Add(drDatarow)
 
+            cnConnection1.Close()
             Return dtDatatable
         Else
 
@@ -599,6 +610,7 @@ Public Class CSSWebEcom
             dtTable1.Rows.Add("subFacilityUnit", "", Convert.ToDateTime(dtDatatable.Rows(0).Item("timeopen")), "timeopen")
             dtTable1.Rows.Add("subFacilityUnit", "", Convert.ToDateTime(dtDatatable.Rows(0).Item("timeclose")), "timeclose")
         End If
+        cnConnection1.Close()
         Return dtTable1
 
     End Function
