@@ -40,7 +40,6 @@ Public Class CSSWebEcom
 
         Dim strXmlFilePath As String
         Dim strSqlCmd As String
-        Dim strEncryptString As String
         Dim apprequestregister As String
         Dim aFile As FileStream
         Dim sr As StreamReader
@@ -102,7 +101,6 @@ Public Class CSSWebEcom
             Return dtDatatable
         End If
 
-        strEncryptString = strRequestKey
         apprequestregister = Left(strRequestKey, 10)
 
         cmSqlCommand = New SqlCommand("SELECT COUNT(*) FROM apprequestregister WHERE registerno=@registerno", cnConnection1)
@@ -313,7 +311,6 @@ Public Class CSSWebEcom
 
         Dim strXmlFilePath As String
         Dim strSqlCmd As String
-        Dim strEncryptString As String
         Dim apprequestregister As String
         Dim aFile As FileStream
         Dim sr As StreamReader
@@ -375,7 +372,6 @@ Public Class CSSWebEcom
             Return dtDatatable
         End If
 
-        strEncryptString = strRequestKey
         apprequestregister = Left(strRequestKey, 10)
 
         cmSqlCommand = New SqlCommand("SELECT COUNT(*) FROM apprequestregister WHERE registerno=@registerno", cnConnection1)
@@ -480,7 +476,6 @@ Public Class CSSWebEcom
 
         Dim strXmlFilePath As String
         Dim strSqlCmd As String
-        Dim strEncryptString As String
         Dim apprequestregister As String
         Dim aFile As FileStream
         Dim sr As StreamReader
@@ -543,7 +538,6 @@ Public Class CSSWebEcom
             Return dtDatatable
         End If
 
-        strEncryptString = strRequestKey
         apprequestregister = Left(strRequestKey, 10)
 
         cmSqlCommand = New SqlCommand("SELECT COUNT(*) FROM apprequestregister WHERE registerno=@registerno", cnConnection1)
