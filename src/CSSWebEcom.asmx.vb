@@ -414,7 +414,7 @@ Public Class CSSWebEcom
             dtTable1.Rows.Add("ddlItemName", "", 0)
         Else
             For intIndex = 0 To dtDatatable.Rows.Count - 1 Step 1
-                dtTable1.Rows.Add("ddlItemName", Convert.ToString(dtDatatable.Rows(intIndex).Item("itemname")), Convert.ToString(dtDatatable.Rows.Count))
+                dtTable1.Rows.Add("ddlItemName", Convert.ToString(dtDatatable.Rows(intIndex).Item("itemname")), dtDatatable.Rows.Count)
             Next
         End If
 
@@ -440,9 +440,9 @@ Public Class CSSWebEcom
         Else
             For intIndex = 0 To dtDatatable.Rows.Count - 1 Step 1
                 If strLoginUserGroup = "1" Then
-                    dtTable1.Rows.Add("ddlDataLotNo", Convert.ToString(dtDatatable.Rows(intIndex).Item("lotno")), Convert.ToString(dtDatatable.Rows.Count) + 1)
+                    dtTable1.Rows.Add("ddlDataLotNo", Convert.ToString(dtDatatable.Rows(intIndex).Item("lotno")), dtDatatable.Rows.Count + 1)
                 Else
-                    dtTable1.Rows.Add("ddlDataLotNo", Convert.ToString(dtDatatable.Rows(intIndex).Item("lotno")), Convert.ToString(dtDatatable.Rows.Count))
+                    dtTable1.Rows.Add("ddlDataLotNo", Convert.ToString(dtDatatable.Rows(intIndex).Item("lotno")), dtDatatable.Rows.Count)
                 End If
             Next
             If strLoginUserGroup = "1" Then
